@@ -1,0 +1,93 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Plays the stand-in host's commands against a Coach2 made on a fresh stand-in world, as the host
+''' does with the scripts it loads.
+''' </summary>
+Module Play
+    Public Scripts As List(Of Script)
+    Public ReadOnly SettingsFile As String = Path.ChangeExtension(GetType(Coach2.Coach2).Assembly.Location, ".ini")
+
+    Function Start() As Coach2.Coach2
+        World.Reset()
+        Dim Line As New Coach2.Coach2()
+        Scripts = New List(Of Script) From {Line}
+        Return Line
+    End Function
+
+    ''' <summary>
+    ''' Starts the line and plays until the per-frame features run (1651 frames with the shipped
+    ''' settings).
+    ''' </summary>
+    Function Started() As Coach2.Coach2
+        Dim Line As Coach2.Coach2 = Start()
+        Run("tick 1651")
+        Return Line
+    End Function
+
+    Function Run(ParamArray commands As String()) As String
+        Dim output As New StringWriter()
+        For Each command As String In commands
+            Host.Command(Scripts, command, output)
+        Next
+        Return output.ToString()
+    End Function
+
+    ''' <summary>
+    ''' Plays one refresh of the line (30 frames) at a time until the condition holds, at most the
+    ''' given number of refreshes.
+    ''' </summary>
+    Function Until(condition As Func(Of Boolean), refreshes As Integer) As Boolean
+        For refresh As Integer = 1 To refreshes
+            If condition() Then Return True
+            Run("tick 30")
+        Next
+        Return condition()
+    End Function
+
+    Function Vector(position As Vector3) As String
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1} {2}", position.X, position.Y, position.Z)
+    End Function
+
+    ''' <summary>
+    ''' Bus 1 as if it had just come in at the stop with that index.
+    ''' </summary>
+    Function BusAt(Line As Coach2.Coach2, index As Integer) As Vehicle
+        Line.bl1n1.Position = Line.NextStation(index, 1)
+        Line.IsStoppedl1n1 = True
+        Line.NextStationIndexl1n1 = (index + 1) Mod 24
+        Line.il1n1 = 0
+        Return Line.bl1n1
+    End Function
+
+    ''' <summary>
+    ''' Runs the test with these lines put in place of the shipped settings file's keys.
+    ''' </summary>
+    Sub WithSettings(test As Action, ParamArray lines As String())
+        Dim shipped As String = File.ReadAllText(SettingsFile)
+        Try
+            Dim changed As String = shipped
+            For Each line As String In lines
+                changed = Text.RegularExpressions.Regex.Replace(changed, "(?m)^" & line.Split("="c)(0) & "=.*$", line)
+            Next
+            File.WriteAllText(SettingsFile, changed)
+            test()
+        Finally
+            File.WriteAllText(SettingsFile, shipped)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A game folder, made the current directory, whose scripts/ holds the script as it ships.
+    ''' </summary>
+    Function GameFolder() As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "coach2-game-" & Guid.NewGuid().ToString("N"))
+        Dim shipped As String = Path.GetDirectoryName(SettingsFile)
+        Directory.CreateDirectory(Path.Combine(folder, "scripts", "Coach2", "Images"))
+        For Each name As String In {"Coach2.dll", "Coach2.ini", Path.Combine("Coach2", "Images", "Dashound_Logo.png")}
+            File.Copy(Path.Combine(shipped, name), Path.Combine(folder, "scripts", name))
+        Next
+        Environment.CurrentDirectory = folder
+        Return folder
+    End Function
+End Module
