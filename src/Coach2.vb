@@ -2301,7 +2301,7 @@ Partial Public Class Coach2
                         End If
 
                     Else
-                        If Game.IsControlPressed(2, CustomEnterKey) Then
+                        If Game.IsKeyPressed(CustomEnterKey) Then
                             Game.Player.Character.Task.ClearAll()
                             Game.Player.Character.Task.EnterVehicle(bus, VehicleSeat.Passenger)
                         End If
@@ -3089,7 +3089,7 @@ Partial Public Class Coach2
                     Call BusFare()
                 End If
 
-                If (Not EnableCustomDisplayKey And Game.IsControlJustPressed(2, GTA.Control.Context)) Or (EnableCustomDisplayKey And Game.IsControlJustPressed(2, CustomDisplayKey)) Then
+                If (Not EnableCustomDisplayKey And Game.IsControlJustPressed(2, GTA.Control.Context)) Or (EnableCustomDisplayKey And Game.IsKeyPressed(CustomDisplayKey)) Then
 
                     ' kd debounces the toggle. It is cleared on every toggle and set again only on
                     ' every fourth tick, so a press changes the board at most once per 4 ticks.

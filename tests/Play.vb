@@ -17,10 +17,11 @@ Module Play
 
     ''' <summary>
     ''' Starts the line and plays until the per-frame features run (1651 frames with the shipped
-    ''' settings).
+    ''' settings), with the player 5 units from the stop with that index, or at 0 0 0.
     ''' </summary>
-    Function Started() As Coach2.Coach2
+    Function Started(Optional stopIndex As Integer = -1) As Coach2.Coach2
         Dim Line As Coach2.Coach2 = Start()
+        If stopIndex >= 0 Then Run("player " & Vector(Line.NextStation(stopIndex, 1) + New Vector3(0, 5, 0)))
         Run("tick 1651")
         Return Line
     End Function
@@ -50,14 +51,26 @@ Module Play
     End Function
 
     ''' <summary>
-    ''' Bus 1 as if it had just come in at the stop with that index.
+    ''' The bus as if it had just come in at the stop with that index.
     ''' </summary>
+    Function Place(Line As Coach2.Coach2, bus As Vehicle, index As Integer) As Vehicle
+        bus.Position = Line.NextStation(index, 1)
+        Line.IsStopped(bus) = True
+        Line.NextStationIndex(bus) = (index + 1) Mod 24
+        Line.Interval(bus) = 0
+        Return bus
+    End Function
+
     Function BusAt(Line As Coach2.Coach2, index As Integer) As Vehicle
-        Line.bl1n1.Position = Line.NextStation(index, 1)
-        Line.IsStoppedl1n1 = True
-        Line.NextStationIndexl1n1 = (index + 1) Mod 24
-        Line.il1n1 = 0
-        Return Line.bl1n1
+        Return Place(Line, Line.bl1n1, index)
+    End Function
+
+    ''' <summary>
+    ''' The player, on foot near the bus, holds Enter once and walks to its passenger seat.
+    ''' </summary>
+    Function Board(bus As Vehicle) As Boolean
+        Run("control Enter")
+        Return Until(Function() bus.GetPedOnSeat(VehicleSeat.Passenger) = Game.Player.Character, 10)
     End Function
 
     ''' <summary>

@@ -141,6 +141,10 @@ Namespace GTA
         Public Shared Function IsControlJustPressed(index As Integer, control As Control) As Boolean
             Return Held.Contains(control) AndAlso Not HeldBefore.Contains(control)
         End Function
+
+        Public Shared Function IsKeyPressed(key As Keys) As Boolean
+            Return HeldKeys.Contains(key)
+        End Function
     End Class
 
     Public Enum Font
