@@ -2878,12 +2878,12 @@ Partial Public Class Coach2
     End Sub
 
     ''' <summary>
-    ''' On-board sign for a player in a coach. It shows the line number, the destination terminal at
+    ''' On-board sign for a player in a line coach. It shows the line number, the destination terminal at
     ''' the top and the coming stops below.
     ''' </summary>
     Public Sub BusDisplayInBus()
         If Game.Player.Character.IsInVehicle Then
-            If Game.Player.Character.LastVehicle.Model = "coach" Then
+            If Game.Player.Character.LastVehicle.Model = "coach" And Line(Game.Player.Character.LastVehicle) <> 0 Then
                 Dim bus As Vehicle = Game.Player.Character.LastVehicle
 
 
