@@ -132,13 +132,13 @@ Public Module Host
         Next
         For Each ped As Ped In World.GetNearbyPeds(player.Position, 100)
             If Not ped.IsInVehicle() AndAlso ped IsNot player Then
-                output.WriteLine("{0} at {1}{2}", Who(ped), ped.Position, If(ped.IsGettingIntoAVehicle, " walking to vehicle " & ped.JobVehicle.Handle, ""))
+                output.WriteLine(Who(ped))
             End If
         Next
-        output.WriteLine("player at {0}{1} money {2}", player.Position, If(player.IsInVehicle(), String.Format(" in vehicle {0} seat {1}", player.Seated.Handle, CInt(player.Seat)), " on foot"), Game.Player.Money)
+        output.WriteLine("{0}{1} money {2}", Who(player), If(player.IsInVehicle(), String.Format(" in vehicle {0} seat {1}", player.Seated.Handle, CInt(player.Seat)), ""), Game.Player.Money)
     End Sub
 
     Private Function Who(ped As Ped) As String
-        Return If(ped Is Game.Player.Character, "player", "ped " & ped.Handle & " " & ped.Model.Name)
+        Return If(ped Is Game.Player.Character, "player", "ped " & ped.Handle & " " & ped.Model.Name) & If(ped.IsInVehicle(), "", " at " & ped.Position.ToString()) & If(ped.IsGettingIntoAVehicle, " walking to vehicle " & ped.JobVehicle.Handle, "")
     End Function
 End Module
