@@ -131,14 +131,16 @@ Public Module Host
             Next
         Next
         For Each ped As Ped In World.GetNearbyPeds(player.Position, 100)
-            If Not ped.IsInVehicle() AndAlso ped IsNot player Then
-                output.WriteLine(Who(ped))
-            End If
+            If Not ped.IsInVehicle() AndAlso ped IsNot player Then output.WriteLine(Who(ped) & Doing(ped))
         Next
-        output.WriteLine("{0}{1} money {2}", Who(player), If(player.IsInVehicle(), String.Format(" in vehicle {0} seat {1}", player.Seated.Handle, CInt(player.Seat)), ""), Game.Player.Money)
+        output.WriteLine("player{0}{1} money {2}", Doing(player), If(player.IsInVehicle(), String.Format(" in vehicle {0} seat {1}", player.Seated.Handle, CInt(player.Seat)), " on foot"), Game.Player.Money)
     End Sub
 
     Private Function Who(ped As Ped) As String
-        Return If(ped Is Game.Player.Character, "player", "ped " & ped.Handle & " " & ped.Model.Name) & If(ped.IsInVehicle(), "", " at " & ped.Position.ToString()) & If(ped.IsGettingIntoAVehicle, " walking to vehicle " & ped.JobVehicle.Handle, "")
+        Return If(ped Is Game.Player.Character, "player", "ped " & ped.Handle & " " & ped.Model.Name)
+    End Function
+
+    Private Function Doing(ped As Ped) As String
+        Return " at " & ped.Position.ToString() & If(ped.IsGettingIntoAVehicle, " walking to vehicle " & ped.JobVehicle.Handle, "")
     End Function
 End Module
