@@ -170,7 +170,7 @@ Partial Public Class Coach2
 
     Public Buses As List(Of Vehicle)
 
-    Public WorkingBuses As List(Of Vehicle)
+    Public WorkingBuses As New List(Of Vehicle)
     Public WorkingBuses1 As List(Of Vehicle)
     Public WorkingBuses2 As List(Of Vehicle)
     Public WorkingBuses3 As List(Of Vehicle)

@@ -90,4 +90,11 @@ Public Class UpkeepTests
         Assert.Empty(World.GetAllVehicles())
     End Sub
 
+    <Fact>
+    Sub AbortingBeforeTheLineStartsRemovesTheCoachesAsWell()
+        Start()
+        Assert.Contains("aborted: Coach2", Run("vehicle coach 0 0 0 driver", "tick 1", "abort"))
+        Assert.Empty(World.GetAllVehicles())
+    End Sub
+
 End Class
