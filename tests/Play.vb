@@ -17,12 +17,14 @@ Module Play
 
     ''' <summary>
     ''' Starts the line and plays until the per-frame features run (1651 frames with the shipped
-    ''' settings), with the player 5 units from the stop with that index, or at 0 0 0.
+    ''' settings), with the player 5 units from the stop with that index, or at 0 0 0, and bus 1
+    ''' made (not at a stop in the player's range).
     ''' </summary>
     Function Started(Optional stopIndex As Integer = -1) As Coach2.Coach2
         Dim Line As Coach2.Coach2 = Start()
         If stopIndex >= 0 Then Run("player " & Vector(Line.NextStation(stopIndex, 1) + New Vector3(0, 5, 0)))
         Run("tick 1651")
+        Until(Function() Entity.Exists(Line.bl1n1), 20)
         Return Line
     End Function
 

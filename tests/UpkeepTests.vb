@@ -55,8 +55,7 @@ Public Class UpkeepTests
         Assert.False(removed.CurrentBlip.Exists())
         Assert.True(Entity.Exists(Line.bl1n1) And Entity.Exists(InRange) And Entity.Exists(AtTerminal))
 
-        Run("tick 30")
-        Assert.True(Line.bl1n2 <> removed)
+        Assert.True(Until(Function() Line.bl1n2 <> removed, 20))
     End Sub
 
     <Fact>
