@@ -22,7 +22,7 @@ Partial Public Class Coach2
                     StopPedFlee(newdriver)
 
                     IsStopped(SpawnedBus) = True
-                    NextStationIndex(SpawnedBus) = FollowingStationIndex(SpawnStationIndex, 1)
+                    NextStationIndex(SpawnedBus) = (SpawnStationIndex + 1) Mod (TerminalStationIndex(1) + 1)
                     IsTasked(SpawnedBus) = False
                     LastTaskedFixIndex(SpawnedBus) = 0
                     Interval(SpawnedBus) = 0
@@ -36,17 +36,6 @@ Partial Public Class Coach2
         Next
 
     End Sub
-
-    ''' <summary>
-    ''' The stop after StationIndex; after the last terminal comes 0.
-    ''' </summary>
-    Function FollowingStationIndex(ByVal StationIndex As Integer, Line As Integer) As Integer
-        If StationIndex >= TerminalStationIndex(Line) Then
-            Return 0
-        Else
-            Return StationIndex + 1
-        End If
-    End Function
 
     ''' <summary>
     ''' Each refresh: a stopped bus serves its stop and leaves once the wait is over, a moving bus is
@@ -97,12 +86,12 @@ Partial Public Class Coach2
 
                     If bus.Speed = 0 And bus.Position.DistanceTo(NextStation(NextStationIndex(bus), Line(bus))) <= Radius Then
                         IsStopped(bus) = True
-                        NextStationIndex(bus) = FollowingStationIndex(NextStationIndex(bus), Line(bus))
+                        NextStationIndex(bus) = (NextStationIndex(bus) + 1) Mod (TerminalStationIndex(Line(bus)) + 1)
                         Interval(bus) = 0
                         ToggleBlinker(bus, True)
                         TimerSet(bus) = 0
                     Else
-                        DriveOntoStation(bus)
+                        bus.GetPedOnSeat(VehicleSeat.Driver).Task.DriveTo(bus, NextStation(NextStationIndex(bus), Line(bus)), Radius, SpeedNear, DrivingStyleNear)
                     End If
 
                 End If
@@ -111,10 +100,6 @@ Partial Public Class Coach2
 
         Next
 
-    End Sub
-
-    Public Sub DriveOntoStation(ByVal Bus As Vehicle)
-        Bus.GetPedOnSeat(VehicleSeat.Driver).Task.DriveTo(Bus, NextStation(NextStationIndex(Bus), Line(Bus)), Radius, SpeedNear, DrivingStyleNear)
     End Sub
 
     ''' <summary>
@@ -128,7 +113,7 @@ Partial Public Class Coach2
             If Entity.Exists(bus) Then
                 If TimerSet(bus) <> 0 And Timer - TimerSet(bus) > NextStationTimeOut * 30 And Not IsInRange(bus.Position) Then
                     bus.Position = NextStation(NextStationIndex(bus), Line(bus))
-                    DriveOntoStation(bus)
+                    bus.GetPedOnSeat(VehicleSeat.Driver).Task.DriveTo(bus, NextStation(NextStationIndex(bus), Line(bus)), Radius, SpeedNear, DrivingStyleNear)
                     IsTasked(bus) = True
                     TimerSet(bus) = Timer
                 End If
