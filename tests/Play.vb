@@ -68,9 +68,11 @@ Module Play
     End Function
 
     ''' <summary>
-    ''' The player, on foot near the bus, holds Enter once and walks to its passenger seat.
+    ''' The player, on foot near the bus, waits for its door to open, holds Enter once and walks to
+    ''' its passenger seat.
     ''' </summary>
     Function Board(bus As Vehicle) As Boolean
+        Until(Function() bus.IsDoorOpen(VehicleDoor.FrontLeftDoor), 2)
         Run("control Enter")
         Return Until(Function() bus.GetPedOnSeat(VehicleSeat.Passenger) = Game.Player.Character, 10)
     End Function

@@ -22,7 +22,6 @@ Public Class PlayerTests
     Sub TheFareIsTakenOnceARide()
         Dim Line As Coach2.Coach2 = Started(2)
         Dim bus As Vehicle = BusAt(Line, 2)
-        Run("tick 30")
         Assert.True(Board(bus))
         Run("tick 60")
         Assert.Equal(985, Game.Player.Money)
@@ -77,7 +76,6 @@ Public Class PlayerTests
     Sub RidingALineCoachShowsTheLineTheTerminalAheadAndTheComingStops()
         Dim Line As Coach2.Coach2 = Started(8)
         Dim bus As Vehicle = BusAt(Line, 8)
-        Run("tick 30")
         Assert.True(Board(bus))
         Dim blinks As Integer = 0
         For frame As Integer = 1 To 60

@@ -288,7 +288,7 @@ Namespace GTA
         Public Sub SetIntoVehicle(vehicle As Vehicle, seat As VehicleSeat)
             If Not InWorld OrElse Not vehicle.HasSeat(seat) Then Return
             Dim before As Ped = vehicle.GetPedOnSeat(seat)
-            If before IsNot Me Then before.Position = vehicle.Position + New Vector3(-2, 0, 0)
+            If before IsNot Me Then before.Position = vehicle.Beside()
             Unseat()
             vehicle.Seats(seat) = Me
             Seated = vehicle
@@ -438,6 +438,13 @@ Namespace GTA
 
         Public Function IsDoorOpen(door As VehicleDoor) As Boolean
             Return OpenDoors.Contains(door)
+        End Function
+
+        ''' <summary>
+        ''' Where a ped that gets out, or is put out, stands.
+        ''' </summary>
+        Friend Function Beside() As Vector3
+            Return Position + New Vector3(-2, 0, 0)
         End Function
 
         ''' <summary>

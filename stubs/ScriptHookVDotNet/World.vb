@@ -42,7 +42,7 @@ Namespace GTA
                 ped.Walking = Nothing
                 If ped.Job = Job.Leave Then
                     ped.Job = Job.None
-                    If ped.Seated = ped.JobVehicle Then ped.Position = ped.JobVehicle.Position + New Vector3(-2, 0, 0)
+                    If ped.Seated = ped.JobVehicle Then ped.Position = ped.JobVehicle.Beside()
                 ElseIf ped.Job = Job.Enter Then
                     Dim gap As Vector3 = ped.JobVehicle.Position - ped.Position
                     If gap.Length() <= 2 Then
