@@ -52,8 +52,8 @@ Partial Public Class Coach2
 
                 If IsStopped(bus) Then
 
-                    ClientExitBus(bus)
                     ClientEnterBus(bus)
+                    ClientExitBus(bus)
 
                     If ClientsEntering(bus) Then
                         CheckClientEnteringBus(bus)

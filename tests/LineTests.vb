@@ -88,6 +88,31 @@ Public Class LineTests
     End Sub
 
     <Fact>
+    Sub AtTerminal11TheLastRiderGetsOffAndAWaitingPedGetsOnInTheSameStand()
+        Dim Line As Coach2.Coach2 = Started()
+        Dim bus As Vehicle = Line.bl1n1
+        Run("player " & Vector(Line.PaletoForest1 + New Vector3(0, 30, 0)))
+        For Each other As Vehicle In World.GetAllVehicles().Where(Function(coach) coach <> bus)
+            other.Delete()
+        Next
+        For Each standing As Ped In World.GetNearbyPeds(Line.PaletoForest1, 100).Where(Function(walker) Not walker.IsInVehicle())
+            standing.Delete()
+        Next
+        Run("ped " & Vector(Line.PaletoForest1 + New Vector3(10, 0, 0)))
+        Dim ped As Ped = World.GetNearbyPeds(Line.PaletoForest1 + New Vector3(10, 0, 0), 1).Single()
+        bus.Position = Line.PaletoForest1 + New Vector3(0, -60, 0)
+        Line.IsStoppedl1n1 = False
+        Line.IsTaskedl1n1 = True
+        Line.NextStationIndexl1n1 = 11
+        Dim rider As Ped = bus.CreateRandomPedOnSeat(VehicleSeat.ExtraSeat2)
+
+        Assert.True(Until(Function() Line.IsStopped(bus), 40))
+        Assert.True(Until(Function() Not Line.IsStopped(bus) Or Line.CurrentStationIndex(bus) <> 11 Or bus.Passengers.Contains(ped), 20))
+        Assert.True(Line.IsStopped(bus) And Line.CurrentStationIndex(bus) = 11)
+        Assert.False(rider.IsInVehicle())
+    End Sub
+
+    <Fact>
     Sub AStuckBusOutOfRangeIsPutOnItsStopAfterTheTimeOutButNotBefore()
         Dim Line As Coach2.Coach2 = Started()
         Dim bus As Vehicle = BusAt(Line, 1)
