@@ -56,12 +56,8 @@ Public Class LineTests
     <Fact>
     Sub AtTheLastTerminalAllRidersGetOffAndTheBusGoesOnToStopZero()
         Dim Line As Coach2.Coach2 = Started()
-        Dim bus As Vehicle = Line.bl1n1
         Run("player " & Vector(Line.LSIA1 + New Vector3(0, 100, 0)))
-        bus.Position = Line.LSIA1 + New Vector3(0, 60, 0)
-        Line.IsStoppedl1n1 = False
-        Line.IsTaskedl1n1 = True
-        Line.NextStationIndexl1n1 = 23
+        Dim bus As Vehicle = Approaching(Line, Line.bl1n1, 23, New Vector3(0, 60, 0))
         Dim riders As Ped() = {bus.CreateRandomPedOnSeat(VehicleSeat.ExtraSeat2), bus.CreateRandomPedOnSeat(VehicleSeat.ExtraSeat3), bus.CreateRandomPedOnSeat(VehicleSeat.ExtraSeat4)}
 
         Assert.True(Until(Function() Line.IsStopped(bus), 40))
@@ -100,10 +96,7 @@ Public Class LineTests
         Next
         Run("ped " & Vector(Line.PaletoForest1 + New Vector3(10, 0, 0)))
         Dim ped As Ped = World.GetNearbyPeds(Line.PaletoForest1 + New Vector3(10, 0, 0), 1).Single()
-        bus.Position = Line.PaletoForest1 + New Vector3(0, -60, 0)
-        Line.IsStoppedl1n1 = False
-        Line.IsTaskedl1n1 = True
-        Line.NextStationIndexl1n1 = 11
+        Approaching(Line, bus, 11, New Vector3(0, -60, 0))
         Dim rider As Ped = bus.CreateRandomPedOnSeat(VehicleSeat.ExtraSeat2)
 
         Assert.True(Until(Function() Line.IsStopped(bus), 40))

@@ -63,6 +63,18 @@ Module Play
         Return bus
     End Function
 
+    ''' <summary>
+    ''' The bus as if it were driving in to the stop with that index and had come near it, at that
+    ''' offset from the stop.
+    ''' </summary>
+    Function Approaching(Line As Coach2.Coach2, bus As Vehicle, index As Integer, offset As Vector3) As Vehicle
+        bus.Position = Line.NextStation(index, 1) + offset
+        Line.IsStopped(bus) = False
+        Line.IsTasked(bus) = True
+        Line.NextStationIndex(bus) = index
+        Return bus
+    End Function
+
     Function BusAt(Line As Coach2.Coach2, index As Integer) As Vehicle
         Return Place(Line, Line.bl1n1, index)
     End Function
