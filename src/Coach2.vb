@@ -2216,11 +2216,13 @@ Partial Public Class Coach2
                     End If
                     Dim delta As Integer = showstoppoint - CurrentStationIndex(bus)
 
-                    ' Only a positive gap above 11.5 (23 / 2) is folded, and the folded value 11.5
-                    ' − delta is rounded to Integer again. Example: delta 15 gives −3.5, stored as
-                    ' −4; delta 13 gives −1.5, stored as −2. Negative gaps are compared unchanged.
+                    ' A gap of more than 11.5 (23 / 2) stops either way is counted the short way
+                    ' round, across LSIA. Example: target 22 and current stop 0 give 22 − 23 = −1;
+                    ' target 1 and current stop 22 give −21 + 23 = 2.
                     If delta > (TerminalStationIndex(Line(bus)) / 2) Then
-                        delta = ((TerminalStationIndex(Line(bus)) / 2) - delta)
+                        delta = delta - TerminalStationIndex(Line(bus))
+                    ElseIf delta < 0 - (TerminalStationIndex(Line(bus)) / 2) Then
+                        delta = delta + TerminalStationIndex(Line(bus))
                     End If
 
                     ' A bus more than DefaultDifference stops away from its target is removed

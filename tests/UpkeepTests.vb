@@ -56,6 +56,15 @@ Public Class UpkeepTests
         Assert.True(Entity.Exists(Line.bl1n1) And Entity.Exists(InRange) And Entity.Exists(AtTerminal))
 
         Assert.True(Until(Function() Line.bl1n2 <> removed, 20))
+
+        ' Across LSIA the gap is counted the short way round: with bus 1 at stop 0, bus 2 (its place
+        ' stop 2) at stop 22 and bus 10 (its place stop 21) at stop 0 stay.
+        Assert.True(Until(Function() Entity.Exists(Line.bl1n2) And Entity.Exists(Line.bl1n10), 100))
+        BusAt(Line, 0)
+        Dim Behind As Vehicle = Place(Line, Line.bl1n2, 22)
+        Dim Ahead As Vehicle = Place(Line, Line.bl1n10, 0)
+        Run("tick 30")
+        Assert.True(Entity.Exists(Behind) And Entity.Exists(Ahead))
     End Sub
 
     <Fact>
