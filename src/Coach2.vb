@@ -1749,13 +1749,13 @@ Partial Public Class Coach2
 
             Next
 
-            For Each pedd As Ped In nearbypeds
+            For Each client As Ped In nearbypeds
                 ' Existing tasks are cleared so they cannot override the enter task.
                 ' AlwaysKeepTask and StopPedFlee keep the boarding task in place when events
                 ' around the ped would otherwise replace it.
-                pedd.Task.ClearAll()
-                pedd.AlwaysKeepTask = True
-                StopPedFlee(pedd)
+                client.Task.ClearAll()
+                client.AlwaysKeepTask = True
+                StopPedFlee(client)
             Next
 
             If nearbypeds.Count = 2 Then
@@ -1764,8 +1764,8 @@ Partial Public Class Coach2
                 nearbypeds(0).Task.EnterVehicle(Bus, VehicleSeat.RightRear, 60000, 1)
                 nearbypeds(1).Task.EnterVehicle(Bus, VehicleSeat.LeftRear, 60000, 1)
 
-                For Each pedd As Ped In nearbypeds
-                    pedd.AlwaysKeepTask = True
+                For Each client As Ped In nearbypeds
+                    client.AlwaysKeepTask = True
                 Next
 
                 ClientsEntering(Bus) = True
@@ -1794,14 +1794,14 @@ Partial Public Class Coach2
         ' The flag is set first, so it is True for the whole scan and is cleared only at the end.
         ClientsEntering(Bus) = True
 
-        Dim Stop2 As Boolean = True
+        Dim NoneBoarding As Boolean = True
 
         For Each ped As Ped In World.GetNearbyPeds(Bus.Position, EnterRadius)
             If Entity.Exists(ped) And AllEnteringClients IsNot Nothing Then
                 If AllEnteringClients.Contains(ped) Then
                     If (System.Math.Abs(ped.Velocity.X) > 0.1) Or (System.Math.Abs(ped.Velocity.Y) > 0.1) Or ped.Position.DistanceTo(Bus.Driver.Position) < 1.5 Or ped.GetVehicleIsTryingToEnter = Bus Or ped.IsGettingIntoAVehicle Then
                         If Not ped.IsInVehicle Then
-                            Stop2 = False
+                            NoneBoarding = False
                         End If
 
                     End If
@@ -1811,7 +1811,7 @@ Partial Public Class Coach2
 
         Next
 
-        If Stop2 Then
+        If NoneBoarding Then
             ClientsEntering(Bus) = False
         End If
 
@@ -2098,54 +2098,54 @@ Partial Public Class Coach2
     ''' WorkingBuses keeps only slots whose entity exists, in slot order 1 to 10.
     ''' </summary>
     Public Sub SetBusesList()
-        Dim buuuss As New List(Of Vehicle)
+        Dim ExistingBuses As New List(Of Vehicle)
 
         If Entity.Exists(bl1n1) Then
-            buuuss.Add(bl1n1)
+            ExistingBuses.Add(bl1n1)
         End If
 
         If Entity.Exists(bl1n2) Then
-            buuuss.Add(bl1n2)
+            ExistingBuses.Add(bl1n2)
         End If
 
         If Entity.Exists(bl1n3) Then
-            buuuss.Add(bl1n3)
+            ExistingBuses.Add(bl1n3)
         End If
 
         If Entity.Exists(bl1n4) Then
-            buuuss.Add(bl1n4)
+            ExistingBuses.Add(bl1n4)
         End If
 
 
         If Entity.Exists(bl1n5) Then
-            buuuss.Add(bl1n5)
+            ExistingBuses.Add(bl1n5)
         End If
 
         If Entity.Exists(bl1n6) Then
-            buuuss.Add(bl1n6)
+            ExistingBuses.Add(bl1n6)
         End If
 
 
         If Entity.Exists(bl1n7) Then
-            buuuss.Add(bl1n7)
+            ExistingBuses.Add(bl1n7)
         End If
 
         If Entity.Exists(bl1n8) Then
-            buuuss.Add(bl1n8)
+            ExistingBuses.Add(bl1n8)
         End If
 
 
         If Entity.Exists(bl1n9) Then
-            buuuss.Add(bl1n9)
+            ExistingBuses.Add(bl1n9)
         End If
 
         If Entity.Exists(bl1n10) Then
-            buuuss.Add(bl1n10)
+            ExistingBuses.Add(bl1n10)
         End If
 
         ' A new list is assigned rather than the old one changed, so a loop already walking the
         ' previous list is unaffected.
-        WorkingBuses = buuuss
+        WorkingBuses = ExistingBuses
     End Sub
 
     ''' <summary>
