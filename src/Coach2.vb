@@ -2404,7 +2404,7 @@ Partial Public Class Coach2
         Dim Display As Boolean = False
 
 
-        Dim closestbusess As New List(Of Vehicle)
+        Dim ClosestBuses As New List(Of Vehicle)
 
         Dim CurrentStationName As String = ""
         Dim OneClosestBus As String = "", TwoClosestBus As String = "", ThreeClosestBus As String = "", FourClosestBus As String = "", ForeClosestBus As String = "", SixClosestBus As String = "", SevenClosestBus As String = "", EightClosestBus As String = ""
@@ -2432,7 +2432,7 @@ Partial Public Class Coach2
         Eight1Line = False
 
 
-        closestbusess.Clear()
+        ClosestBuses.Clear()
 
         Dim ClosestTravelDistance As Single
 
@@ -2455,13 +2455,13 @@ Partial Public Class Coach2
 
 
                                 CurrentStationName = StationName(NextStation(CurrentStation, Line(bus)))
-                                Dim OneTerminalStation As Integer = CurrentStation
+                                Dim TerminalStation As Integer = CurrentStation
 
 
                                 ' Walks forward to the first terminal at or after this stop. Every
                                 ' index here is at most 23 and 23 is a terminal, so the loop ends.
-                                Do While Not IsTerminal(OneTerminalStation, Line(bus))
-                                    OneTerminalStation = OneTerminalStation + 1
+                                Do While Not IsTerminal(TerminalStation, Line(bus))
+                                    TerminalStation = TerminalStation + 1
                                 Loop
 
                                 ' 999 stands for no bus found yet; bus 1 itself is always counted,
@@ -2491,15 +2491,15 @@ Partial Public Class Coach2
                                         If distancetothestation < closestdistance Then
                                             closestdistance = distancetothestation
 
-                                            If closestbusess.Contains(ClosestBus) Then
-                                                closestbusess.Remove(ClosestBus)
+                                            If ClosestBuses.Contains(ClosestBus) Then
+                                                ClosestBuses.Remove(ClosestBus)
                                             End If
 
                                             ClosestBus = bu
                                             ClosestTravelDistance = World.CalculateTravelDistance(bu.Position, NextStation(CurrentStation, Line(bu)))
 
-                                            If Not closestbusess.Contains(bu) Then
-                                                closestbusess.Add(bu)
+                                            If Not ClosestBuses.Contains(bu) Then
+                                                ClosestBuses.Add(bu)
                                             End If
 
                                         End If
@@ -2511,15 +2511,15 @@ Partial Public Class Coach2
                                         If NextStationIndex(bu) = NextStationIndex(ClosestBus) And Not bu Is ClosestBus Then
                                             If World.CalculateTravelDistance(bu.Position, NextStation(CurrentStation, Line(bu))) < ClosestTravelDistance Then
 
-                                                If closestbusess.Contains(ClosestBus) Then
-                                                    closestbusess.Remove(ClosestBus)
+                                                If ClosestBuses.Contains(ClosestBus) Then
+                                                    ClosestBuses.Remove(ClosestBus)
                                                 End If
 
                                                 ClosestBus = bu
                                                 ClosestTravelDistance = World.CalculateTravelDistance(bu.Position, NextStation(CurrentStation, Line(bu)))
 
-                                                If Not closestbusess.Contains(bu) Then
-                                                    closestbusess.Add(bu)
+                                                If Not ClosestBuses.Contains(bu) Then
+                                                    ClosestBuses.Add(bu)
                                                 End If
                                             End If
                                         End If
@@ -2529,14 +2529,14 @@ Partial Public Class Coach2
                                         If IsStopped(bu) And CurrentStationIndex(bu) = CurrentStation Then
                                             ClosestBusIsAtStation = True
 
-                                            If closestbusess.Contains(ClosestBus) Then
-                                                closestbusess.Remove(ClosestBus)
+                                            If ClosestBuses.Contains(ClosestBus) Then
+                                                ClosestBuses.Remove(ClosestBus)
                                             End If
 
                                             ClosestBus = bu
                                             ClosestTravelDistance = 0
-                                            If Not closestbusess.Contains(bu) Then
-                                                closestbusess.Add(bu)
+                                            If Not ClosestBuses.Contains(bu) Then
+                                                ClosestBuses.Add(bu)
                                             End If
                                         End If
 
@@ -2550,8 +2550,8 @@ Partial Public Class Coach2
                                     One1Line = ClosestBusIsAtStation
                                     ' When this stop is itself a terminal, the row reads
                                     ' "Terminal" in red instead of a destination.
-                                    If Not OneTerminalStation = CurrentStation Then
-                                        OneClosestBus = StationName(NextStation(OneTerminalStation, Line(bus)))
+                                    If Not TerminalStation = CurrentStation Then
+                                        OneClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
                                         OneClosestBus = "Terminal"
                                     End If
@@ -2559,8 +2559,8 @@ Partial Public Class Coach2
                                     TwoLine = Line(bus)
                                     TwoDistance = closestdistance
                                     Two1Line = ClosestBusIsAtStation
-                                    If Not OneTerminalStation = CurrentStation Then
-                                        TwoClosestBus = StationName(NextStation(OneTerminalStation, Line(bus)))
+                                    If Not TerminalStation = CurrentStation Then
+                                        TwoClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
                                         TwoClosestBus = "Terminal"
                                     End If
@@ -2568,8 +2568,8 @@ Partial Public Class Coach2
                                     ThreeLine = Line(bus)
                                     ThreeDistance = closestdistance
                                     Three1Line = ClosestBusIsAtStation
-                                    If Not OneTerminalStation = CurrentStation Then
-                                        ThreeClosestBus = StationName(NextStation(OneTerminalStation, Line(bus)))
+                                    If Not TerminalStation = CurrentStation Then
+                                        ThreeClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
                                         ThreeClosestBus = "Terminal"
                                     End If
@@ -2577,8 +2577,8 @@ Partial Public Class Coach2
                                     FourLine = Line(bus)
                                     FourDistance = closestdistance
                                     Four1Line = ClosestBusIsAtStation
-                                    If Not OneTerminalStation = CurrentStation Then
-                                        FourClosestBus = StationName(NextStation(OneTerminalStation, Line(bus)))
+                                    If Not TerminalStation = CurrentStation Then
+                                        FourClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
                                         FourClosestBus = "Terminal"
                                     End If
@@ -2586,8 +2586,8 @@ Partial Public Class Coach2
                                     ForeLine = Line(bus)
                                     ForeDistance = closestdistance
                                     Fore1Line = ClosestBusIsAtStation
-                                    If Not OneTerminalStation = CurrentStation Then
-                                        ForeClosestBus = StationName(NextStation(OneTerminalStation, Line(bus)))
+                                    If Not TerminalStation = CurrentStation Then
+                                        ForeClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
                                         ForeClosestBus = "Terminal"
                                     End If
@@ -2595,8 +2595,8 @@ Partial Public Class Coach2
                                     SixLine = Line(bus)
                                     SixDistance = closestdistance
                                     Six1Line = ClosestBusIsAtStation
-                                    If Not OneTerminalStation = CurrentStation Then
-                                        SixClosestBus = StationName(NextStation(OneTerminalStation, Line(bus)))
+                                    If Not TerminalStation = CurrentStation Then
+                                        SixClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
                                         SixClosestBus = "Terminal"
                                     End If
@@ -2604,8 +2604,8 @@ Partial Public Class Coach2
                                     SevenLine = Line(bus)
                                     SevenDistance = closestdistance
                                     Seven1Line = ClosestBusIsAtStation
-                                    If Not OneTerminalStation = CurrentStation Then
-                                        SevenClosestBus = StationName(NextStation(OneTerminalStation, Line(bus)))
+                                    If Not TerminalStation = CurrentStation Then
+                                        SevenClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
                                         SevenClosestBus = "Terminal"
                                     End If
@@ -2613,8 +2613,8 @@ Partial Public Class Coach2
                                     EightLine = Line(bus)
                                     EightDistance = closestdistance
                                     Eight1Line = ClosestBusIsAtStation
-                                    If Not OneTerminalStation = CurrentStation Then
-                                        EightClosestBus = StationName(NextStation(OneTerminalStation, Line(bus)))
+                                    If Not TerminalStation = CurrentStation Then
+                                        EightClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
                                         EightClosestBus = "Terminal"
                                     End If
@@ -2833,13 +2833,13 @@ Partial Public Class Coach2
                 End If
             End If
 
-            If Not closestbusess Is Nothing Then
+            If Not ClosestBuses Is Nothing Then
                 ' Blips are refreshed every 15 ticks. Each picked bus gets a bus-sprite blip at
                 ' scale 0.8 in colour 54. The blip flashes while the bus is stopped within
                 ' DisplayRadius + 11 (23) units in 2D.
                 If Timer Mod 15 = 0 Then
 
-                    For Each bus In closestbusess
+                    For Each bus In ClosestBuses
                         If Not bus.CurrentBlip.Exists Then
                             bus.AddBlip()
                             bus.CurrentBlip.Sprite = BlipSprite.Bus
@@ -2856,7 +2856,7 @@ Partial Public Class Coach2
                     ' shown on the board keep one.
                     For Each bus In WorkingBuses
 
-                        If closestbusess.Contains(bus) Then
+                        If ClosestBuses.Contains(bus) Then
                             If IsStopped(bus) And bus.Position.DistanceTo2D(Game.Player.Character.Position) < (DisplayRadius + 11) Then
                                 bus.CurrentBlip.IsFlashing = True
                             End If
