@@ -2407,29 +2407,29 @@ Partial Public Class Coach2
         Dim ClosestBuses As New List(Of Vehicle)
 
         Dim CurrentStationName As String = ""
-        Dim OneClosestBus As String = "", TwoClosestBus As String = "", ThreeClosestBus As String = "", FourClosestBus As String = "", ForeClosestBus As String = "", SixClosestBus As String = "", SevenClosestBus As String = "", EightClosestBus As String = ""
-        Dim OneDistance, TwoDistance, ThreeDistance, FourDistance, ForeDistance, SixDistance, SevenDistance, EightDistance As Short
-        Dim OneLine, TwoLine, ThreeLine, FourLine, ForeLine, SixLine, SevenLine, EightLine As Short
+        Dim OneDestination As String = "", TwoDestination As String = "", ThreeDestination As String = "", FourDestination As String = "", FiveDestination As String = "", SixDestination As String = "", SevenDestination As String = "", EightDestination As String = ""
+        Dim OneDistance, TwoDistance, ThreeDistance, FourDistance, FiveDistance, SixDistance, SevenDistance, EightDistance As Short
+        Dim OneLine, TwoLine, ThreeLine, FourLine, FiveLine, SixLine, SevenLine, EightLine As Short
 
-        Dim One1Line, Two1Line, Three1Line, Four1Line, Fore1Line, Six1Line, Seven1Line, Eight1Line As Boolean
+        Dim OneAtStation, TwoAtStation, ThreeAtStation, FourAtStation, FiveAtStation, SixAtStation, SevenAtStation, EightAtStation As Boolean
 
         OneLine = 0
         TwoLine = 0
         ThreeLine = 0
         FourLine = 0
-        ForeLine = 0
+        FiveLine = 0
         SixLine = 0
         SevenLine = 0
         EightLine = 0
 
-        One1Line = False
-        Two1Line = False
-        Three1Line = False
-        Four1Line = False
-        Fore1Line = False
-        Six1Line = False
-        Seven1Line = False
-        Eight1Line = False
+        OneAtStation = False
+        TwoAtStation = False
+        ThreeAtStation = False
+        FourAtStation = False
+        FiveAtStation = False
+        SixAtStation = False
+        SevenAtStation = False
+        EightAtStation = False
 
 
         ClosestBuses.Clear()
@@ -2547,76 +2547,76 @@ Partial Public Class Coach2
                                 If OneLine = 0 Then
                                     OneLine = Line(bus)
                                     OneDistance = closestdistance
-                                    One1Line = ClosestBusIsAtStation
+                                    OneAtStation = ClosestBusIsAtStation
                                     ' When this stop is itself a terminal, the row reads
                                     ' "Terminal" in red instead of a destination.
                                     If Not TerminalStation = CurrentStation Then
-                                        OneClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
+                                        OneDestination = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
-                                        OneClosestBus = "Terminal"
+                                        OneDestination = "Terminal"
                                     End If
                                 ElseIf TwoLine = 0 Then
                                     TwoLine = Line(bus)
                                     TwoDistance = closestdistance
-                                    Two1Line = ClosestBusIsAtStation
+                                    TwoAtStation = ClosestBusIsAtStation
                                     If Not TerminalStation = CurrentStation Then
-                                        TwoClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
+                                        TwoDestination = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
-                                        TwoClosestBus = "Terminal"
+                                        TwoDestination = "Terminal"
                                     End If
                                 ElseIf ThreeLine = 0 Then
                                     ThreeLine = Line(bus)
                                     ThreeDistance = closestdistance
-                                    Three1Line = ClosestBusIsAtStation
+                                    ThreeAtStation = ClosestBusIsAtStation
                                     If Not TerminalStation = CurrentStation Then
-                                        ThreeClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
+                                        ThreeDestination = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
-                                        ThreeClosestBus = "Terminal"
+                                        ThreeDestination = "Terminal"
                                     End If
                                 ElseIf FourLine = 0 Then
                                     FourLine = Line(bus)
                                     FourDistance = closestdistance
-                                    Four1Line = ClosestBusIsAtStation
+                                    FourAtStation = ClosestBusIsAtStation
                                     If Not TerminalStation = CurrentStation Then
-                                        FourClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
+                                        FourDestination = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
-                                        FourClosestBus = "Terminal"
+                                        FourDestination = "Terminal"
                                     End If
-                                ElseIf ForeLine = 0 Then
-                                    ForeLine = Line(bus)
-                                    ForeDistance = closestdistance
-                                    Fore1Line = ClosestBusIsAtStation
+                                ElseIf FiveLine = 0 Then
+                                    FiveLine = Line(bus)
+                                    FiveDistance = closestdistance
+                                    FiveAtStation = ClosestBusIsAtStation
                                     If Not TerminalStation = CurrentStation Then
-                                        ForeClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
+                                        FiveDestination = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
-                                        ForeClosestBus = "Terminal"
+                                        FiveDestination = "Terminal"
                                     End If
                                 ElseIf SixLine = 0 Then
                                     SixLine = Line(bus)
                                     SixDistance = closestdistance
-                                    Six1Line = ClosestBusIsAtStation
+                                    SixAtStation = ClosestBusIsAtStation
                                     If Not TerminalStation = CurrentStation Then
-                                        SixClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
+                                        SixDestination = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
-                                        SixClosestBus = "Terminal"
+                                        SixDestination = "Terminal"
                                     End If
                                 ElseIf SevenLine = 0 Then
                                     SevenLine = Line(bus)
                                     SevenDistance = closestdistance
-                                    Seven1Line = ClosestBusIsAtStation
+                                    SevenAtStation = ClosestBusIsAtStation
                                     If Not TerminalStation = CurrentStation Then
-                                        SevenClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
+                                        SevenDestination = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
-                                        SevenClosestBus = "Terminal"
+                                        SevenDestination = "Terminal"
                                     End If
                                 ElseIf EightLine = 0 Then
                                     EightLine = Line(bus)
                                     EightDistance = closestdistance
-                                    Eight1Line = ClosestBusIsAtStation
+                                    EightAtStation = ClosestBusIsAtStation
                                     If Not TerminalStation = CurrentStation Then
-                                        EightClosestBus = StationName(NextStation(TerminalStation, Line(bus)))
+                                        EightDestination = StationName(NextStation(TerminalStation, Line(bus)))
                                     Else
-                                        EightClosestBus = "Terminal"
+                                        EightDestination = "Terminal"
                                     End If
                                 End If
 
@@ -2653,18 +2653,18 @@ Partial Public Class Coach2
                 ' (shown), 16–44 gives 1 (hidden), 45–75 gives 2 (shown), 76–104 is hidden and
                 ' 105–135 is shown. Shown spans last 31 ticks and hidden spans 29. Rows whose bus
                 ' is not at the stop never blink.
-                If Not One1Line Or (One1Line And CInt(Timer / 30) Mod 2 = 0) Then
+                If Not OneAtStation Or (OneAtStation And CInt(Timer / 30) Mod 2 = 0) Then
                     UIText = New UIText("D", New Point(DisplayX + 50, DisplayY + 114), 1, Color.FromArgb(255, 76, 123, 191), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
                     UIText = New UIText(OneLine, New Point(DisplayX + 71, DisplayY + 114), 1, Color.FromArgb(255, 237, 54, 50), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
-                    If OneClosestBus = "Terminal" Then
-                        UIText = New UIText(OneClosestBus, New Point(DisplayX + 112, DisplayY + 127), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
+                    If OneDestination = "Terminal" Then
+                        UIText = New UIText(OneDestination, New Point(DisplayX + 112, DisplayY + 127), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
                         UIText.Draw()
                     Else
-                        UIText = New UIText(OneClosestBus, New Point(DisplayX + 112, DisplayY + 127), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
+                        UIText = New UIText(OneDestination, New Point(DisplayX + 112, DisplayY + 127), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UIText.Draw()
                     End If
                     UIText = New UIText(OneDistance, New Point(DisplayX + 360, DisplayY + 127), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
@@ -2675,18 +2675,18 @@ Partial Public Class Coach2
             If TwoLine <> 0 Then
                 Dim TwoRectangle As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY + 163), New Size(400, 40), Color.FromArgb(150, 0, 0, 0))
                 TwoRectangle.Draw()
-                If Not Two1Line Or (Two1Line And CInt(Timer / 30) Mod 2 = 0) Then
+                If Not TwoAtStation Or (TwoAtStation And CInt(Timer / 30) Mod 2 = 0) Then
                     UIText = New UIText("D", New Point(DisplayX + 50, DisplayY + 154), 1, Color.FromArgb(255, 76, 123, 191), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
                     UIText = New UIText(TwoLine, New Point(DisplayX + 71, DisplayY + 154), 1, Color.FromArgb(255, 237, 54, 50), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
-                    If TwoClosestBus = "Terminal" Then
-                        UIText = New UIText(TwoClosestBus, New Point(DisplayX + 112, DisplayY + 167), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
+                    If TwoDestination = "Terminal" Then
+                        UIText = New UIText(TwoDestination, New Point(DisplayX + 112, DisplayY + 167), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
                         UIText.Draw()
                     Else
-                        UIText = New UIText(TwoClosestBus, New Point(DisplayX + 112, DisplayY + 167), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
+                        UIText = New UIText(TwoDestination, New Point(DisplayX + 112, DisplayY + 167), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UIText.Draw()
                     End If
                     UIText = New UIText(TwoDistance, New Point(DisplayX + 360, DisplayY + 167), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
@@ -2695,7 +2695,7 @@ Partial Public Class Coach2
             End If
 
             If ThreeLine <> 0 Then
-                If Not Three1Line Or (Three1Line And CInt(Timer / 30) Mod 2 = 0) Then
+                If Not ThreeAtStation Or (ThreeAtStation And CInt(Timer / 30) Mod 2 = 0) Then
                     Dim ThreeRectangle As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY + 203), New Size(400, 40), Color.FromArgb(150, 0, 0, 0))
                     ThreeRectangle.Draw()
 
@@ -2705,11 +2705,11 @@ Partial Public Class Coach2
                     UIText = New UIText(ThreeLine, New Point(DisplayX + 71, DisplayY + 194), 1, Color.FromArgb(255, 237, 54, 50), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
-                    If ThreeClosestBus = "Terminal" Then
-                        UIText = New UIText(ThreeClosestBus, New Point(DisplayX + 112, DisplayY + 207), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
+                    If ThreeDestination = "Terminal" Then
+                        UIText = New UIText(ThreeDestination, New Point(DisplayX + 112, DisplayY + 207), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
                         UIText.Draw()
                     Else
-                        UIText = New UIText(ThreeClosestBus, New Point(DisplayX + 112, DisplayY + 207), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
+                        UIText = New UIText(ThreeDestination, New Point(DisplayX + 112, DisplayY + 207), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UIText.Draw()
                     End If
                     UIText = New UIText(ThreeDistance, New Point(DisplayX + 360, DisplayY + 207), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
@@ -2718,7 +2718,7 @@ Partial Public Class Coach2
             End If
 
             If FourLine <> 0 Then
-                If Not Four1Line Or (Four1Line And CInt(Timer / 30) Mod 2 = 0) Then
+                If Not FourAtStation Or (FourAtStation And CInt(Timer / 30) Mod 2 = 0) Then
                     Dim FourRectangle As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY + 243), New Size(400, 40), Color.FromArgb(150, 0, 0, 0))
                     FourRectangle.Draw()
 
@@ -2728,11 +2728,11 @@ Partial Public Class Coach2
                     UIText = New UIText(FourLine, New Point(DisplayX + 71, DisplayY + 234), 1, Color.FromArgb(255, 237, 54, 50), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
-                    If FourClosestBus = "Terminal" Then
-                        UIText = New UIText(FourClosestBus, New Point(DisplayX + 112, DisplayY + 247), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
+                    If FourDestination = "Terminal" Then
+                        UIText = New UIText(FourDestination, New Point(DisplayX + 112, DisplayY + 247), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
                         UIText.Draw()
                     Else
-                        UIText = New UIText(FourClosestBus, New Point(DisplayX + 112, DisplayY + 247), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
+                        UIText = New UIText(FourDestination, New Point(DisplayX + 112, DisplayY + 247), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UIText.Draw()
                     End If
                     UIText = New UIText(FourDistance, New Point(DisplayX + 360, DisplayY + 247), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
@@ -2740,31 +2740,31 @@ Partial Public Class Coach2
                 End If
             End If
 
-            If ForeLine <> 0 Then
-                If Not Fore1Line Or (Fore1Line And CInt(Timer / 30) Mod 2 = 0) Then
-                    Dim ForeRectangle As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY + 283), New Size(400, 40), Color.FromArgb(150, 0, 0, 0))
-                    ForeRectangle.Draw()
+            If FiveLine <> 0 Then
+                If Not FiveAtStation Or (FiveAtStation And CInt(Timer / 30) Mod 2 = 0) Then
+                    Dim FiveRectangle As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY + 283), New Size(400, 40), Color.FromArgb(150, 0, 0, 0))
+                    FiveRectangle.Draw()
 
                     UIText = New UIText("D", New Point(DisplayX + 50, DisplayY + 274), 1, Color.FromArgb(255, 76, 123, 191), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
-                    UIText = New UIText(ForeLine, New Point(DisplayX + 71, DisplayY + 274), 1, Color.FromArgb(255, 237, 54, 50), GTA.Font.ChaletLondon, True)
+                    UIText = New UIText(FiveLine, New Point(DisplayX + 71, DisplayY + 274), 1, Color.FromArgb(255, 237, 54, 50), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
-                    If ForeClosestBus = "Terminal" Then
-                        UIText = New UIText(ForeClosestBus, New Point(DisplayX + 112, DisplayY + 287), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
+                    If FiveDestination = "Terminal" Then
+                        UIText = New UIText(FiveDestination, New Point(DisplayX + 112, DisplayY + 287), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
                         UIText.Draw()
                     Else
-                        UIText = New UIText(ForeClosestBus, New Point(DisplayX + 112, DisplayY + 287), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
+                        UIText = New UIText(FiveDestination, New Point(DisplayX + 112, DisplayY + 287), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UIText.Draw()
                     End If
-                    UIText = New UIText(ForeDistance, New Point(DisplayX + 360, DisplayY + 287), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
+                    UIText = New UIText(FiveDistance, New Point(DisplayX + 360, DisplayY + 287), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                     UIText.Draw()
                 End If
             End If
 
             If SixLine <> 0 Then
-                If Not Six1Line Or (Six1Line And CInt(Timer / 30) Mod 2 = 0) Then
+                If Not SixAtStation Or (SixAtStation And CInt(Timer / 30) Mod 2 = 0) Then
                     Dim SixRectangle As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY + 323), New Size(400, 40), Color.FromArgb(150, 0, 0, 0))
                     SixRectangle.Draw()
 
@@ -2774,11 +2774,11 @@ Partial Public Class Coach2
                     UIText = New UIText(SixLine, New Point(DisplayX + 71, DisplayY + 314), 1, Color.FromArgb(255, 237, 54, 50), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
-                    If SixClosestBus = "Terminal" Then
-                        UIText = New UIText(SixClosestBus, New Point(DisplayX + 112, DisplayY + 327), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
+                    If SixDestination = "Terminal" Then
+                        UIText = New UIText(SixDestination, New Point(DisplayX + 112, DisplayY + 327), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
                         UIText.Draw()
                     Else
-                        UIText = New UIText(SixClosestBus, New Point(DisplayX + 112, DisplayY + 327), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
+                        UIText = New UIText(SixDestination, New Point(DisplayX + 112, DisplayY + 327), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UIText.Draw()
                     End If
                     UIText = New UIText(SixDistance, New Point(DisplayX + 360, DisplayY + 327), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
@@ -2787,7 +2787,7 @@ Partial Public Class Coach2
             End If
 
             If SevenLine <> 0 Then
-                If Not Seven1Line Or (Seven1Line And CInt(Timer / 30) Mod 2 = 0) Then
+                If Not SevenAtStation Or (SevenAtStation And CInt(Timer / 30) Mod 2 = 0) Then
                     Dim SevenRectangle As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY + 363), New Size(400, 40), Color.FromArgb(150, 0, 0, 0))
                     SevenRectangle.Draw()
 
@@ -2797,11 +2797,11 @@ Partial Public Class Coach2
                     UIText = New UIText(SevenLine, New Point(DisplayX + 71, DisplayY + 354), 1, Color.FromArgb(255, 237, 54, 50), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
-                    If SevenClosestBus = "Terminal" Then
-                        UIText = New UIText(SevenClosestBus, New Point(DisplayX + 112, DisplayY + 367), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
+                    If SevenDestination = "Terminal" Then
+                        UIText = New UIText(SevenDestination, New Point(DisplayX + 112, DisplayY + 367), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
                         UIText.Draw()
                     Else
-                        UIText = New UIText(SevenClosestBus, New Point(DisplayX + 112, DisplayY + 367), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
+                        UIText = New UIText(SevenDestination, New Point(DisplayX + 112, DisplayY + 367), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UIText.Draw()
                     End If
                     UIText = New UIText(SevenDistance, New Point(DisplayX + 360, DisplayY + 367), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
@@ -2810,7 +2810,7 @@ Partial Public Class Coach2
             End If
 
             If EightLine <> 0 Then
-                If Not Eight1Line Or (Eight1Line And CInt(Timer / 30) Mod 2 = 0) Then
+                If Not EightAtStation Or (EightAtStation And CInt(Timer / 30) Mod 2 = 0) Then
                     Dim EightRectangle As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY + 403), New Size(400, 40), Color.FromArgb(150, 0, 0, 0))
                     EightRectangle.Draw()
 
@@ -2820,11 +2820,11 @@ Partial Public Class Coach2
                     UIText = New UIText(EightLine, New Point(DisplayX + 71, DisplayY + 394), 1, Color.FromArgb(255, 237, 54, 50), GTA.Font.ChaletLondon, True)
                     UIText.Draw()
 
-                    If EightClosestBus = "Terminal" Then
-                        UIText = New UIText(EightClosestBus, New Point(DisplayX + 112, DisplayY + 407), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
+                    If EightDestination = "Terminal" Then
+                        UIText = New UIText(EightDestination, New Point(DisplayX + 112, DisplayY + 407), 0.5, Color.FromArgb(255, 255, 0, 0), GTA.Font.Monospace, False)
                         UIText.Draw()
                     Else
-                        UIText = New UIText(EightClosestBus, New Point(DisplayX + 112, DisplayY + 407), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
+                        UIText = New UIText(EightDestination, New Point(DisplayX + 112, DisplayY + 407), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UIText.Draw()
                     End If
 
