@@ -2889,19 +2889,19 @@ Partial Public Class Coach2
                 Dim bus As Vehicle = Game.Player.Character.LastVehicle
 
 
-                Dim RightNextStopIndex As Integer = NextStationIndex(bus)
-                Dim RightCurrentStopIndex As Integer = CurrentStationIndex(bus)
+                Dim TerminalFromNextStop As Integer = NextStationIndex(bus)
+                Dim TerminalFromCurrentStop As Integer = CurrentStationIndex(bus)
 
                 ' Both walks end at the next terminal. The first starts from the next stop, used
                 ' while moving. The second starts from the current stop, used while stopped.
                 ' Example: next stop 9 gives 11, Paleto Forest.
-                Do While Not IsTerminal(RightNextStopIndex, Line(bus))
-                    RightNextStopIndex = RightNextStopIndex + 1
+                Do While Not IsTerminal(TerminalFromNextStop, Line(bus))
+                    TerminalFromNextStop = TerminalFromNextStop + 1
                 Loop
 
 
-                Do While Not IsTerminal(RightCurrentStopIndex, Line(bus))
-                    RightCurrentStopIndex = RightCurrentStopIndex + 1
+                Do While Not IsTerminal(TerminalFromCurrentStop, Line(bus))
+                    TerminalFromCurrentStop = TerminalFromCurrentStop + 1
                 Loop
 
                 Dim rect As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY), New Size(400, 170), Color.FromArgb(150, 0, 0, 0))
@@ -2914,18 +2914,18 @@ Partial Public Class Coach2
                 UITexts.Draw()
 
                 If Not IsStopped(bus) Then
-                    UITexts = New UIText(StationName(NextStation(RightNextStopIndex, Line(bus))), New Point(DisplayX + 256, DisplayY + 25), 0.72, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, True)
+                    UITexts = New UIText(StationName(NextStation(TerminalFromNextStop, Line(bus))), New Point(DisplayX + 256, DisplayY + 25), 0.72, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, True)
                     UITexts.Draw()
 
                 Else
-                    UITexts = New UIText(StationName(NextStation(RightCurrentStopIndex, Line(bus))), New Point(DisplayX + 256, DisplayY + 25), 0.72, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, True)
+                    UITexts = New UIText(StationName(NextStation(TerminalFromCurrentStop, Line(bus))), New Point(DisplayX + 256, DisplayY + 25), 0.72, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, True)
                     UITexts.Draw()
                 End If
 
                 UITexts = New UIText("Next Stop", New Point(DisplayX + 56, DisplayY + 150), 0.25, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, True)
                 UITexts.Draw()
 
-                Dim Something As Boolean = False
+                Dim TerminalListed As Boolean = False
 
                 If Not IsStopped(bus) Then
                     UITexts = New UIText(StationName(NextStation(NextStationIndex(bus), Line(bus))), New Point(DisplayX + 112, DisplayY + 140), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
@@ -2934,29 +2934,29 @@ Partial Public Class Coach2
                     ' While moving, up to four stops are listed from the bottom up, 20 pixels
                     ' apart, and the list stops after the terminal. Example: next stop 9 lists 9,
                     ' 10 and 11; next stop 3 lists 3 to 6.
-                    If NextStationIndex(bus) = RightNextStopIndex Then
-                        Something = True
+                    If NextStationIndex(bus) = TerminalFromNextStop Then
+                        TerminalListed = True
                     End If
 
-                    If Something = False Then
+                    If TerminalListed = False Then
                         UITexts = New UIText(StationName(NextStation(NextStationIndex(bus) + 1, Line(bus))), New Point(DisplayX + 112, DisplayY + 140 - 20), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UITexts.Draw()
 
-                        If (NextStationIndex(bus) + 1) = RightNextStopIndex Then
-                            Something = True
+                        If (NextStationIndex(bus) + 1) = TerminalFromNextStop Then
+                            TerminalListed = True
                         End If
                     End If
 
-                    If Something = False Then
+                    If TerminalListed = False Then
                         UITexts = New UIText(StationName(NextStation(NextStationIndex(bus) + 2, Line(bus))), New Point(DisplayX + 112, DisplayY + 140 - 40), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UITexts.Draw()
 
-                        If (NextStationIndex(bus) + 2) = RightNextStopIndex Then
-                            Something = True
+                        If (NextStationIndex(bus) + 2) = TerminalFromNextStop Then
+                            TerminalListed = True
                         End If
                     End If
 
-                    If Something = False Then
+                    If TerminalListed = False Then
                         UITexts = New UIText(StationName(NextStation(NextStationIndex(bus) + 3, Line(bus))), New Point(DisplayX + 112, DisplayY + 140 - 60), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UITexts.Draw()
                     End If
@@ -2969,29 +2969,29 @@ Partial Public Class Coach2
                         UITexts.Draw()
                     End If
 
-                    If CurrentStationIndex(bus) = RightCurrentStopIndex Then
-                        Something = True
+                    If CurrentStationIndex(bus) = TerminalFromCurrentStop Then
+                        TerminalListed = True
                     End If
 
-                    If Something = False Then
+                    If TerminalListed = False Then
                         UITexts = New UIText(StationName(NextStation(CurrentStationIndex(bus) + 1, Line(bus))), New Point(DisplayX + 112, DisplayY + 140 - 20), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UITexts.Draw()
 
-                        If (CurrentStationIndex(bus) + 1) = RightCurrentStopIndex Then
-                            Something = True
+                        If (CurrentStationIndex(bus) + 1) = TerminalFromCurrentStop Then
+                            TerminalListed = True
                         End If
                     End If
 
-                    If Something = False Then
+                    If TerminalListed = False Then
                         UITexts = New UIText(StationName(NextStation(CurrentStationIndex(bus) + 2, Line(bus))), New Point(DisplayX + 112, DisplayY + 140 - 40), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UITexts.Draw()
 
-                        If (CurrentStationIndex(bus) + 2) = RightCurrentStopIndex Then
-                            Something = True
+                        If (CurrentStationIndex(bus) + 2) = TerminalFromCurrentStop Then
+                            TerminalListed = True
                         End If
                     End If
 
-                    If Something = False Then
+                    If TerminalListed = False Then
                         UITexts = New UIText(StationName(NextStation(CurrentStationIndex(bus) + 3, Line(bus))), New Point(DisplayX + 112, DisplayY + 140 - 60), 0.5, Color.FromArgb(255, 255, 255, 255), GTA.Font.Monospace, False)
                         UITexts.Draw()
                     End If
