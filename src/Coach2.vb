@@ -2207,14 +2207,14 @@ Partial Public Class Coach2
                     ' per slot. The Double result is rounded into the Integer with banker's
                     ' rounding. Example: bus 1 is heading for index 5 and this is bus 4, so 4 + 3
                     ' × 2.3 = 10.9, stored as 11.
-                    Dim showstoppoint As Integer = NextStationIndex(FirstBus(Line(bus))) - 1 + (Number(bus) - 1) * (TerminalStationIndex(Line(bus)) / MaxBusNumber(Line(bus)))
+                    Dim TargetStationIndex As Integer = NextStationIndex(FirstBus(Line(bus))) - 1 + (Number(bus) - 1) * (TerminalStationIndex(Line(bus)) / MaxBusNumber(Line(bus)))
                     ' A single subtraction of 23 brings the target back into range. Example: bus 1
                     ' heading for 15 and bus 10 give 14 + 20.7 = 34.7, stored as 35, which becomes
                     ' 12.
-                    If showstoppoint > TerminalStationIndex(Line(bus)) Then
-                        showstoppoint = showstoppoint - TerminalStationIndex(Line(bus))
+                    If TargetStationIndex > TerminalStationIndex(Line(bus)) Then
+                        TargetStationIndex = TargetStationIndex - TerminalStationIndex(Line(bus))
                     End If
-                    Dim delta As Integer = showstoppoint - CurrentStationIndex(bus)
+                    Dim delta As Integer = TargetStationIndex - CurrentStationIndex(bus)
 
                     ' A gap of more than 11.5 (23 / 2) stops either way is counted the short way
                     ' round, across LSIA. Example: target 22 and current stop 0 give 22 − 23 = −1;
