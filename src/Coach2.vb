@@ -3048,9 +3048,9 @@ Partial Public Class Coach2
                     Call SetBusesList()
                 End If
 
-                ' TBTFSS gates only the tasking step. WorkingBusesCurrent is pointed at the same
-                ' list just before tasking.
-                If Timer Mod RefreshTime = 0 And Not WorkingBuses Is Nothing And TBTFSS Then
+                ' TaskingEnabled gates only the tasking step. WorkingBusesCurrent is pointed at the
+                ' same list just before tasking.
+                If Timer Mod RefreshTime = 0 And Not WorkingBuses Is Nothing And TaskingEnabled Then
                     If Not WorkingBuses Is Nothing Then
                         WorkingBusesCurrent = WorkingBuses
                         Call TaskBusesToFollowStationSeries()
@@ -3093,25 +3093,25 @@ Partial Public Class Coach2
 
                 If (Not EnableCustomDisplayKey And Game.IsControlJustPressed(2, GTA.Control.Context)) Or (EnableCustomDisplayKey And Game.IsKeyPressed(CustomDisplayKey)) Then
 
-                    ' kd debounces the toggle. It is cleared on every toggle and set again only on
-                    ' every fourth tick, so a press changes the board at most once per 4 ticks.
-                    ' Clearing kd in this first block also stops the second block from switching
-                    ' the board straight back off on the same press.
-                    If Not DisplayBD And kd Then
+                    ' DisplayKeyReady debounces the toggle. It is cleared on every toggle and set
+                    ' again only on every fourth tick, so a press changes the board at most once
+                    ' per 4 ticks. Clearing it in this first block also stops the second block
+                    ' from switching the board straight back off on the same press.
+                    If Not DisplayBD And DisplayKeyReady Then
                         DisplayBD = True
-                        kd = False
+                        DisplayKeyReady = False
                     End If
 
                     ' Switching the board off also removes every working bus's blip. BusDisplay
                     ' does this itself only when no stop is in range.
-                    If DisplayBD And kd Then
+                    If DisplayBD And DisplayKeyReady Then
                         DisplayBD = False
                         If Not WorkingBuses Is Nothing Then
                             For Each bus In WorkingBuses
                                 bus.CurrentBlip.Remove()
                             Next
                         End If
-                        kd = False
+                        DisplayKeyReady = False
                     End If
                 End If
             End If
@@ -3120,24 +3120,24 @@ Partial Public Class Coach2
 
             ' Re-arms the display key every fourth tick.
             If Timer Mod 4 = 0 Then
-                kd = True
+                DisplayKeyReady = True
             End If
 
             ' The counter is wound back only when no working bus has a nonzero TimerSet. The new
             ' value, 30 × FeatureBegin + 18001 (19501 with defaults), stays above both start
             ' thresholds, so all features keep running after the wrap.
             If Timer > 9999999 Then
-                Dim k As Boolean = False
+                Dim AnyTimerSet As Boolean = False
 
                 For Each bus As Vehicle In WorkingBuses
                     If TimerSet(bus) = 0 Then
 
                     Else
-                        k = True
+                        AnyTimerSet = True
                     End If
                 Next
 
-                If Not k Then
+                If Not AnyTimerSet Then
                     Timer = FeatureBegin * 30 + 18001
                 End If
 
@@ -3181,11 +3181,11 @@ Partial Public Class Coach2
         deleted = True
     End Sub
 
-    Public kd As Boolean = False
+    Public DisplayKeyReady As Boolean = False
     ''' <summary>
     ''' Gates the tasking step in Update.
     ''' </summary>
-    Public TBTFSS As Boolean = True
+    Public TaskingEnabled As Boolean = True
     Public Sub Pressed(ByVal sender As Object, ByVal k As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
 
         If k.KeyCode = Keys.NumPad9 Then
