@@ -3156,7 +3156,7 @@ Partial Public Class Coach2
     ''' On abort, removes the line buses and then every coach in the world, each with its passengers
     ''' and driver.
     ''' </summary>
-    Public Sub ScriptException(sender As Object, e As EventArgs) Handles MyBase.Aborted
+    Public Sub ScriptAborted(sender As Object, e As EventArgs) Handles MyBase.Aborted
 
         For Each bus In WorkingBuses
             For Each passenger In bus.Passengers
