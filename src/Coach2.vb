@@ -2157,10 +2157,8 @@ Partial Public Class Coach2
 
             If Entity.Exists(bus) Then
                 If bus.IsSeatFree(VehicleSeat.Driver) And IsInRange(bus.Position) Then
-                    Dim newdriver As Ped = Driver(bus)
-                    ' The new driver is created at origin and then put in the seat. The value read
-                    ' from Driver(bus) is replaced at once, and the dl fields keep what they held.
-                    newdriver = World.CreatePed(PedHash.GentransportSMM, origin, 20)
+                    ' The new driver is created at origin and then put in the seat.
+                    Dim newdriver As Ped = World.CreatePed(PedHash.GentransportSMM, origin, 20)
                     newdriver.SetIntoVehicle(bus, VehicleSeat.Driver)
                     newdriver.CanBeDraggedOutOfVehicle = False
                     newdriver.AlwaysKeepTask = True
@@ -2261,13 +2259,7 @@ Partial Public Class Coach2
 
                 If bus.GetPedOnSeat(VehicleSeat.Driver) <> Game.Player.Character Then
 
-                    Dim YesDelete As Boolean = True
-
-                    If WorkingBuses.Contains(bus) Then
-                        YesDelete = False
-                    End If
-
-                    If YesDelete Then
+                    If Not WorkingBuses.Contains(bus) Then
 
                         For Each passenger In bus.Passengers
                             passenger.Delete()
